@@ -103,7 +103,7 @@ Public Class frmTrialversion
             If ClssIDKey.GetValue("FR") = "" Then
                 ClssIDKey.SetValue("FR", Today)
             End If
-            ClssIDKey.SetValue("LR_key40", Today)
+            ClssIDKey.SetValue("LR", Today)
             ' FR is read only after the check above, so it holds at least today's date.
             MyProtection.FirstRun = ClssIDKey.GetValue("FR")
             MyProtection.LastRun = ClssIDKey.GetValue("LR")
