@@ -5,7 +5,7 @@ Imports System.Runtime.InteropServices
 Imports Microsoft.VisualBasic.ApplicationServices
 Public Class frmTrialversion
 
-    Dim MyProtection As protection = New protection
+    Friend MyProtection As protection = New protection
     Dim RegKey As RegistryKey = Registry.LocalMachine.OpenSubKey("Software\MelraRo\HOAI-HonorarXLA 3.0")
     
     Public Sub New()

@@ -58,6 +58,7 @@ Public Class protection
                 Else
                     If (Today - FirstRun).Days > 30 Then
                         frmTrialversion.ShowDialog()
+                        ActivationKey = frmTrialversion.MyProtection.ActivationKey
                     End If
 
                     ' The dialog may have registered a key, so registration is read again after it
