@@ -8,7 +8,7 @@ Public Class DialogTests
             Dim focusAfterPart As Control = Nothing, okForIncomplete As Boolean = True, okForWrong As Boolean = True
             Dim seen = CloseEach(Sub() dialog.ShowDialog(),
                 Sub(f)
-                    boxesAtStart = dialog.txtRegCodePart1.Text & dialog.txtRegCodePart2.Text & dialog.txtRegCodePart3.Text & dialog.txtRegCodePart4.Text
+                    boxesAtStart = Boxes(dialog)
                     okAtStart = dialog.OK_Button.Enabled
                     dialog.txtRegCodePart1.Text = WrongCode.Substring(0, 5)
                     focusAfterPart = dialog.ActiveControl
@@ -32,13 +32,17 @@ Public Class DialogTests
             Assert.False(okForIncomplete)
             Assert.False(okForWrong)
             Assert.Equal(DialogResult.Cancel, dialog.DialogResult)
-            Assert.Equal("", dialog.txtRegCodePart1.Text & dialog.txtRegCodePart4.Text)
+            Assert.Equal("", Boxes(dialog))
         End Using
         Using runs As RegistryKey = Registry.CurrentUser.OpenSubKey(ClassKey)
             Assert.Equal(Today, CDate(runs.GetValue("FR")))
             Assert.Equal(Today, CDate(runs.GetValue("LR")))
         End Using
     End Sub
+
+    Private Shared Function Boxes(ByVal dialog As frmTrialversion) As String
+        Return dialog.txtRegCodePart1.Text & dialog.txtRegCodePart2.Text & dialog.txtRegCodePart3.Text & dialog.txtRegCodePart4.Text
+    End Function
 
     <Fact>
     Public Sub ShownWithClassKeyKeepsRunsAndClosesOnStoredWrongCode()
