@@ -65,7 +65,7 @@ Public Class frmTrialversion
 
     Public Class Win32
         <Runtime.InteropServices.DllImport("user32.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
-        Friend Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal msg As UInt32, ByVal sparam As UInt32, ByVal lparam As UInt32) As UInt32
+        Friend Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal msg As UInt32, ByVal wparam As UInt32, ByVal lparam As UInt32) As UInt32
         End Function
         ''' <summary>
         ''' Sent with lparam 1, this message turns the shield icon on.
